@@ -442,7 +442,7 @@ Public Class Form1
         Dim A As Integer
         Dim R, G, B As Integer
 
-        A = Color1.A + Color.Black.A
+        A = CInt(Color1.A) + Color.Black.A
         A = A \ 2
         R = Color1.R + Color.Black.R
         R = R \ 2
