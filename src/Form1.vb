@@ -376,7 +376,7 @@ Public Class Form1
         ' beige.
         If PX = X And PY = Y Then
 
-            If Date.Now.TimeOfDay.Seconds \ 2 = 0 Then
+            If Date.Now.TimeOfDay.Seconds Mod 2 = 0 Then
                 lapiz.Color = Color.Red
             Else
                 lapiz.Color = Color.Orange
@@ -416,6 +416,7 @@ Public Class Form1
         Graf = Me.CreateGraphics
         Graf.DrawImage(tmpimg, PimgArr)
         Graf.Dispose()
+        tmpimg.Dispose()
 
     End Sub
     Private Sub PintaTodo()
