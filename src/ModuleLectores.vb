@@ -19,6 +19,7 @@ Module ModuleLectores
         klucz = Microsoft.Win32.Registry.LocalMachine.OpenSubKey _
             ("Hardware\Description\System\CentralProcessor\0")
         Dim ret As String = klucz.GetValue("Identifier").ToString()
+        klucz.Close()
         If ret.Contains("x86") Then
             Say32(a.ToInt64)
         Else
