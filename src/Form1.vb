@@ -394,7 +394,6 @@ Public Class Form1
         lapiz.Dispose()
         Graf.Dispose()
 
-        ImgSource = ""
         ' The picture file is named after the tile. If it is missing, the tile is drawn without a
         ' picture.
         ImgSource = nombres(Piram(PX, PY, PZ)) & ".jpg"
@@ -451,8 +450,7 @@ Public Class Form1
         G = G \ 2
         B = Color1.B + Color.Black.B
         B = B \ 2
-        Dim Color2 As Color = Color.FromArgb(A, R, G, B)
-        Return Color2
+        Return Color.FromArgb(A, R, G, B)
     End Function
     Private Function RevisaCompleto() As Boolean
 
